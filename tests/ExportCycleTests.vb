@@ -86,7 +86,7 @@ Public Class ExportCycleTests
         Assert.Matches("name=""?RCV-\d+\.CSV", withFile)
         Assert.Contains("From: ""WMS Interface"" <wms@localhost>", withFile)
         Dim empty As String = messages.Single(Function(m) m.Contains("c5@localhost"))
-        Assert.DoesNotContain("NONE-", empty)
-        Assert.Contains("File Attached", empty)
+        Assert.Contains("Subject: Interface File Attached", empty)
+        Assert.DoesNotContain("multipart", empty)
     End Sub
 End Class

@@ -13,6 +13,7 @@ Public Class ServiceTests
             service.Stop()
             Assert.Contains("SERVER STOPPED", service.Log())
         End Using
+        Wms.Run("UPDATE system_config SET cfg_value = '300' WHERE cfg_code = 'INTERVAL_Download'")
     End Sub
 
     <Fact>
