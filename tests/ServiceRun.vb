@@ -23,14 +23,15 @@ Public Class ServiceRun
         SetValue(wms & "/network connection", "Server", "127.0.0.1", "Database UID", "wms", "Application Database", database)
         SetValue(wms & "/application paths", "Data", Path.Combine(Folder, "data"))
 
-        Dim start As New ProcessStartInfo("mono-service", "-l:" & Path.Combine(Folder, "lock") & " " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ADServerNET.exe"))
+        Dim lock As String = Path.Combine(Folder, "lock")
+        Dim start As New ProcessStartInfo("mono-service", "-l:" & lock & " " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ADServerNET.exe"))
         start.UseShellExecute = False
         start.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Folder, "registry")
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         start.EnvironmentVariables("temp") = Path.Combine(Folder, "log")
         Process.Start(start).WaitForExit()
-        Until(Function() File.Exists(Path.Combine(Folder, "lock")) AndAlso File.ReadAllText(Path.Combine(Folder, "lock")).Trim() <> "", 30)
-        Pid = CInt(File.ReadAllText(Path.Combine(Folder, "lock")).Trim())
+        Until(Function() File.Exists(lock) AndAlso File.ReadAllText(lock).Trim() <> "", 30)
+        Pid = CInt(File.ReadAllText(lock).Trim())
     End Sub
 
     Private Sub SetValue(ByVal key As String, ByVal ParamArray nameValues() As String)
@@ -87,10 +88,7 @@ Public Module Wms
     Const Connection As String = "Server=127.0.0.1;Database=wms;User ID=wms;Password=DB_PASSWORD"
 
     Public Sub Run(ByVal sql As String)
-        Using db As New SqlClient.SqlConnection(Connection), command As New SqlClient.SqlCommand(sql, db)
-            db.Open()
-            command.ExecuteNonQuery()
-        End Using
+        Rows(sql)
     End Sub
 
     ''' <summary>
