@@ -215,9 +215,9 @@ Public Class ADServerNET
             ' call all pass sUserID.
             sUserID = "AUTO_UPLOAD"
             sPassword = "AUTO_UPLOAD"
-            ' Runs the first cycle at once instead of after one interval. This call's handler is
-            ' what enables Timer1, and OnStart does not return until the cycle finishes.
-            Timer1_Elapsed_1(Nothing, Nothing)
+            ' Runs the first cycle at once instead of after one interval, on a thread of its own so
+            ' that OnStart returns while it runs. This call's handler is what enables Timer1.
+            Threading.Tasks.Task.Run(Sub() Timer1_Elapsed_1(Nothing, Nothing))
         Catch ex As Exception
             Debug_Trace("XXX FAILS - Service fails to start.  " & ex.Message)
         End Try
@@ -267,17 +267,21 @@ Public Class ADServerNET
     ''' When called from OnStart, sender and e are Nothing.
     ''' </summary>
     Private Sub Timer1_Elapsed_1(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
+        ' Timer1 is off while the database test and AutoDownload run, so Elapsed cannot start a
+        ' second, overlapping cycle. Re-enabling it afterwards restarts the countdown, so the
+        ' interval is measured from the end of a cycle. It is re-enabled even if AutoDownload
+        ' throws, so further cycles run.
+        Timer1.Enabled = False
         Debug_Trace("400 Timer1 routine starts.  Testing database connection ...")
         TestDatabaseConnection()
         Debug_Trace("410 Database connected successfully.")
-        ' Timer1 is off while AutoDownload runs, so Elapsed cannot start a second, overlapping
-        ' cycle. Re-enabling it afterwards restarts the countdown, so the interval is measured
-        ' from the end of a cycle. If AutoDownload throws, the re-enable below is skipped and no
-        ' further cycles run.
-        Timer1.Enabled = False
         Debug_Trace("700 AutoDownload start.")
-        AutoDownload()
-        Debug_Trace("799 AutoDownload success and exit timer event.")
+        Try
+            AutoDownload()
+            Debug_Trace("799 AutoDownload success and exit timer event.")
+        Catch ex As Exception
+            Debug_Trace("XXX  EXCEPTION  in AutoDownload." & ex.Message)
+        End Try
         Timer1.Enabled = True
 
     End Sub
@@ -312,6 +316,8 @@ Public Class ADServerNET
                     Else
                         Exit Do
                     End If
+                Else
+                    Exit Do
                 End If
             Catch ex As Exception
                 Debug_Trace("XXX  EXCEPTION  in AutoDownload function." & ex.Message)
@@ -325,7 +331,8 @@ Public Class ADServerNET
             End Try
 
             ' The request is archived after this call whatever the export did. That includes its
-            ' early exits on an empty procedure name or an export exception.
+            ' early exits on an empty procedure name or an export exception. If the archive call
+            ' fails, the cycle ends and the request is taken again in the next one.
             ExportProcedure(sFilePrefix, sProcedureCode, sClient, SelectCriteria1, SelectCriteria2, SelectCriteria3)
 
             sSQL = "interface_query_archive "
@@ -336,6 +343,7 @@ Public Class ADServerNET
                 myCommand.ExecuteNonQuery()
             Catch ex As Exception
                 Debug_Trace("XXX  EXCEPTION  in AutoDownload executing ExecuteNonQuery." & ex.Message)
+                Exit Do
             Finally
             End Try
         Loop

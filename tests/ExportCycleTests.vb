@@ -90,3 +90,72 @@ Public Class ExportCycleTests
         Assert.DoesNotContain("multipart", empty)
     End Sub
 End Class
+
+''' <summary>
+''' Cycles whose calls fail: each cycle ends, and the timer still starts the next.
+''' </summary>
+Public Class CycleFaultTests
+
+    ''' <summary>
+    ''' With interface_query_get or interface_query_archive failing, the cycle ends and the request
+    ''' stays queued for the next one.
+    ''' </summary>
+    <Theory>
+    <InlineData("interface_query")>
+    <InlineData("interface_query_done")>
+    Public Sub AFailingQueueCallEndsTheCycle(ByVal table As String)
+        Wms.Run("DELETE FROM interface_query; INSERT INTO interface_query (file_prefix, export_code, client, select_criteria1) VALUES ('NOP', 'NO_SUCH_EXPORT', 'C7', 'B1'); ALTER TABLE " & table & " RENAME TO table_off")
+        Try
+            Using service As New ServiceRun(table)
+                service.WaitForLog("799 AutoDownload success", 30)
+                service.Stop()
+            End Using
+        Finally
+            Wms.Run("ALTER TABLE table_off RENAME TO " & table)
+        End Try
+        Assert.Single(Wms.Rows("SELECT row_id FROM interface_query"))
+        Wms.Run("DELETE FROM interface_query")
+    End Sub
+
+    ''' <summary>
+    ''' EmailSend throws on an empty sender address; the next cycle still runs.
+    ''' </summary>
+    <Fact>
+    Public Sub ACycleThatThrowsLeavesTheNextToRun()
+        Wms.Run(Wms.Demo & "INSERT INTO interface_query (file_prefix, export_code, client, select_criteria1) VALUES ('RCV', 'EXPORT RECEIPT', 'DEMO', 'NONE'); " &
+                "UPDATE system_config SET cfg_value = '1' WHERE cfg_code = 'INTERVAL_Download'; UPDATE system_config SET cfg_value = '' WHERE cfg_code = 'EMAIL_SENDER_EMAILADDRESS'")
+        Try
+            Using service As New ServiceRun("throws")
+                ServiceRun.Until(Function() Regex.Matches(service.Log(), "400 Timer1 routine starts").Count >= 2, 30)
+                service.Stop()
+            End Using
+        Finally
+            Wms.Run("DELETE FROM interface_query; UPDATE system_config SET cfg_value = '300' WHERE cfg_code = 'INTERVAL_Download'; " &
+                    "UPDATE system_config SET cfg_value = 'wms@localhost' WHERE cfg_code = 'EMAIL_SENDER_EMAILADDRESS'")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The service's own TDS stand-in on port 1434 is stopped after the first cycle: one cycle
+    ''' waits for the database, and the timer starts no other meanwhile.
+    ''' </summary>
+    <Fact>
+    Public Sub AnUnreachableDatabaseHoldsOneCycleOnly()
+        Wms.Run("DELETE FROM interface_query; UPDATE system_config SET cfg_value = '1' WHERE cfg_code = 'INTERVAL_Download'")
+        Dim start As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs/bin/out/TdsServer.exe") & " 127.0.0.1 1434 127.0.0.1")
+        start.UseShellExecute = False
+        start.RedirectStandardOutput = True
+        Using tds As Process = Process.Start(start)
+            tds.StandardOutput.ReadLine()
+            Using service As New ServiceRun("unreachable", server:="127.0.0.1,1434")
+                service.WaitForLog("799 AutoDownload success", 30)
+                tds.Kill()
+                service.WaitForLog("Service sleeps 5 mins", 30)
+                Threading.Thread.Sleep(4000)
+                Assert.Equal(1, Regex.Matches(service.Log(), "Service sleeps 5 mins").Count)
+                service.Stop()
+            End Using
+        End Using
+        Wms.Run("UPDATE system_config SET cfg_value = '300' WHERE cfg_code = 'INTERVAL_Download'")
+    End Sub
+End Class

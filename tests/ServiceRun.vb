@@ -13,14 +13,14 @@ Public Class ServiceRun
     Public ReadOnly Folder As String
     Public Pid As Integer
 
-    Public Sub New(ByVal name As String, Optional ByVal key As String = "WMS", Optional ByVal debug As Boolean = True, Optional ByVal database As String = "wms")
+    Public Sub New(ByVal name As String, Optional ByVal key As String = "WMS", Optional ByVal debug As Boolean = True, Optional ByVal database As String = "wms", Optional ByVal server As String = "127.0.0.1")
         Folder = Path.Combine(Root, name)
         If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
         Directory.CreateDirectory(Path.Combine(Folder, "log"))
         If key <> "" Then SetValue("system/currentcontrolset/services/adservernet", "Description", key)
         Dim wms As String = "software/cysazo solutions/" & key.ToLower()
         If debug Then SetValue(wms & "/debug", "ADServer Debug", "true")
-        SetValue(wms & "/network connection", "Server", "127.0.0.1", "Database UID", "wms", "Application Database", database)
+        SetValue(wms & "/network connection", "Server", server, "Database UID", "wms", "Application Database", database)
         SetValue(wms & "/application paths", "Data", Path.Combine(Folder, "data"))
 
         Dim lock As String = Path.Combine(Folder, "lock")
@@ -86,6 +86,12 @@ End Class
 ''' </summary>
 Public Module Wms
     Const Connection As String = "Server=127.0.0.1;Database=wms;User ID=wms;Password=DB_PASSWORD"
+    ''' <summary>
+    ''' An empty queue, and the example client DEMO (wms.sql) with its receipt export and mail address.
+    ''' </summary>
+    Public Const Demo As String = "DELETE FROM interface_query; DELETE FROM client_parameter WHERE client = 'DEMO'; " &
+        "INSERT INTO client_parameter (client, reference, param_code, param_value) VALUES " &
+        "('DEMO', 'CLIENT_INTERFACE', 'ORDER_CONFIRM_IN', 'export_receipt'), ('DEMO', 'CLIENT_INTERFACE', 'CLIENT_EMAIL_ADDRESS', 'demo@localhost'); "
 
     Public Sub Run(ByVal sql As String)
         Rows(sql)

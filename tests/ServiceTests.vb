@@ -16,6 +16,20 @@ Public Class ServiceTests
         Wms.Run("UPDATE system_config SET cfg_value = '300' WHERE cfg_code = 'INTERVAL_Download'")
     End Sub
 
+    ''' <summary>
+    ''' OnStart returns while the first cycle's export holds it, so SIGTERM reaches OnStop.
+    ''' </summary>
+    <Fact>
+    Public Sub StopsOnSigtermWhileTheFirstCycleExports()
+        Wms.Run(Wms.Demo & "INSERT INTO interface_query (file_prefix, export_code, client, select_criteria1) VALUES ('RCV', 'EXPORT RECEIPT', 'DEMO', 'R001')")
+        Using service As New ServiceRun("busystart")
+            service.WaitForLog("893 reader.HasRows : True", 30)
+            service.Stop()
+            Assert.Contains("SERVER STOPPED", service.Log())
+        End Using
+        Wms.Run("DELETE FROM interface_query")
+    End Sub
+
     <Fact>
     Public Sub MissingDebugValueWritesTheFatalLinesAndEndsTheProcess()
         Using service As New ServiceRun("nodebug", debug:=False)
