@@ -474,7 +474,7 @@ Public Class ADServerNET
     ''' <summary>
     ''' Opens the shared connection when it is closed and leaves it open. The caller owns the
     ''' returned reader and must close it. On any failure the command is tried once more on a new
-    ''' connection with no timeout.
+    ''' connection with no timeout, which closes with its reader.
     ''' </summary>
     Public Function ExecuteReader(ByVal sSQL As String, Optional ByVal ReturnReader As Boolean = True) As SqlClient.SqlDataReader
         Dim sqlcmd As SqlClient.SqlCommand
@@ -533,11 +533,12 @@ Public Class ADServerNET
                 ' 0 means wait without limit.
                 sqlcmdWithCnDatabase.CommandTimeout = 0
                 If ReturnReader Then
-                    reader = sqlcmdWithCnDatabase.ExecuteReader
+                    reader = sqlcmdWithCnDatabase.ExecuteReader(CommandBehavior.CloseConnection)
                     Return reader
                 End If
             Catch ex3 As Exception
                 reader = Nothing
+                cnDatabase.Close()
             End Try
         End Try
 
@@ -954,71 +955,74 @@ Read_Configuration_9:
             Return -1 * Err.Number
         End Try
 
-        ' cols is FieldCount - 1, so this branch needs at least two columns.
-        If cols > 0 Then
-            If bHeader Then
-                For lngX = 0 To cols
-                    strFieldName = RS.GetName(lngX)
-                    Select Case FileExt
-                        Case "TXT"
-                            strOut = strOut & strFieldName.ToString
-                        Case "TAB"
-                            'FILE EXPORT  and the add the tabulator after each object
-                            strOut = strOut & strFieldName.ToString & vbTab
-                        Case Else
-                            strOut = strOut & Adjust_Double_Quote(strFieldName.ToString)
-                            'FILE EXPORT AND THEN ADD THE SEPARATOR AFTER EACH object 
-                            If lngX < cols Then 'append separator except last object
-                                strOut = strOut & sSeparator
-                            End If
-                    End Select
-                Next lngX
-                FileStream.WriteLine(UCase(strOut))
-            End If
-        End If
-
-        ' DBNull values become empty fields.
-        While RS.Read
-            strOut = ""
-            lngCountOfRecordsExported = lngCountOfRecordsExported + 1
+        Try
+            ' cols is FieldCount - 1, so this branch needs at least two columns.
             If cols > 0 Then
-                For lngX = 0 To cols
-                    strFieldValue = RS.GetValue(lngX)
-                    Select Case FileExt
-                        Case "TXT"
-                            strOut = strOut & strFieldValue.ToString
-                        Case "TAB"
-                            'FILE EXPORT  and the add the tabulator after each object
-                            strOut = strOut & strFieldValue.ToString & vbTab
-                        Case Else
-                            strOut = strOut & Adjust_Double_Quote(strFieldValue.ToString)
-                            'FILE EXPORT AND THEN ADD THE SEPARATOR AFTER EACH object 
-                            If lngX < cols Then 'append separator except last object
-                                strOut = strOut & sSeparator
-                            End If
-                    End Select
-                Next lngX
-            Else
-                ' With one column lngX is still 0, so the single value is written raw whatever the
-                ' extension.
-                Dim s As String = RS.Item(lngX).ToString
-                strOut = s
+                If bHeader Then
+                    For lngX = 0 To cols
+                        strFieldName = RS.GetName(lngX)
+                        Select Case FileExt
+                            Case "TXT"
+                                strOut = strOut & strFieldName.ToString
+                            Case "TAB"
+                                'FILE EXPORT  and the add the tabulator after each object
+                                strOut = strOut & strFieldName.ToString & vbTab
+                            Case Else
+                                strOut = strOut & Adjust_Double_Quote(strFieldName.ToString)
+                                'FILE EXPORT AND THEN ADD THE SEPARATOR AFTER EACH object 
+                                If lngX < cols Then 'append separator except last object
+                                    strOut = strOut & sSeparator
+                                End If
+                        End Select
+                    Next lngX
+                    FileStream.WriteLine(UCase(strOut))
+                End If
             End If
-            FileStream.WriteLine(strOut)
-        End While
 
-        ' just make sure sql data has been moved to memory and generated for the file dump in next write
-        Threading.Thread.Sleep(60000)
+            ' DBNull values become empty fields.
+            While RS.Read
+                strOut = ""
+                lngCountOfRecordsExported = lngCountOfRecordsExported + 1
+                If cols > 0 Then
+                    For lngX = 0 To cols
+                        strFieldValue = RS.GetValue(lngX)
+                        Select Case FileExt
+                            Case "TXT"
+                                strOut = strOut & strFieldValue.ToString
+                            Case "TAB"
+                                'FILE EXPORT  and the add the tabulator after each object
+                                strOut = strOut & strFieldValue.ToString & vbTab
+                            Case Else
+                                strOut = strOut & Adjust_Double_Quote(strFieldValue.ToString)
+                                'FILE EXPORT AND THEN ADD THE SEPARATOR AFTER EACH object 
+                                If lngX < cols Then 'append separator except last object
+                                    strOut = strOut & sSeparator
+                                End If
+                        End Select
+                    Next lngX
+                Else
+                    ' With one column lngX is still 0, so the single value is written raw whatever the
+                    ' extension.
+                    Dim s As String = RS.Item(lngX).ToString
+                    strOut = s
+                End If
+                FileStream.WriteLine(strOut)
+            End While
 
-        ' Because of the pause above, each exported request holds the cycle for at least 60
-        ' seconds.
-        FileStream.Close()
+            ' just make sure sql data has been moved to memory and generated for the file dump in next write
+            Threading.Thread.Sleep(60000)
+
+            ' Because of the pause above, each exported request holds the cycle for at least 60
+            ' seconds.
+        Finally
+            FileStream.Close()
+        End Try
         Return lngCountOfRecordsExported
     End Function
 
     ''' <summary>
-    ''' Attachments and addresses are both split on ";". A blank address falls back to
-    ''' VMI_DEST_EMAIL.
+    ''' Attachments and addresses are both split on ";", and empty addresses are skipped. A blank
+    ''' address falls back to VMI_DEST_EMAIL.
     ''' </summary>
     Public Sub EmailSend(ByVal Email_Attach As String, ByVal Email_Title As String, ByVal Email_Body As String, Optional ByVal Email_Address As String = "")
         If Trim(Email_Address) = "" Then
@@ -1070,10 +1074,9 @@ Read_Configuration_9:
             If Trim(Email_Address) <> "" Then
                 Dim EMAIL_ADD_ARRARY As String()
 
-                EMAIL_ADD_ARRARY = Trim(Email_Address).Split(separator1)
+                EMAIL_ADD_ARRARY = Trim(Email_Address).Split(separator1, StringSplitOptions.RemoveEmptyEntries)
                 Dim EmailAddress As String
                 For Each EmailAddress In EMAIL_ADD_ARRARY
-                    ' A trailing or doubled ";" yields an empty entry, which MailAddress rejects.
                     .To.Add(New MailAddress(EmailAddress))
                 Next
             End If
