@@ -40,7 +40,7 @@ Public Class ADServerNET
     Public gDigitGrouping As String = Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberGroupSeparator
     Dim sDebugPath, sDebug As String
 
-    Dim RegistryValue As String
+    Dim register_service_path As String
 
     Public Sub New()
         MyBase.New()
@@ -149,8 +149,8 @@ Public Class ADServerNET
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' The service's own Description value names the subkey under which Debug, Network
         ' Connection and Application Paths are read.
-        RegistryValue = "HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\" & ServiceName
-        WMSRegistryKey = My.Computer.Registry.GetValue(RegistryValue, "Description", Nothing)
+        register_service_path = "HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\" & ServiceName
+        WMSRegistryKey = My.Computer.Registry.GetValue(register_service_path, "Description", Nothing)
 
         sDebugPath = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions\" & WMSRegistryKey & "\Debug"
         sDebug = My.Computer.Registry.GetValue(sDebugPath, "ADServer Debug", Nothing)
@@ -217,7 +217,7 @@ Public Class ADServerNET
             sPassword = "AUTO_UPLOAD"
             ' Runs the first cycle at once instead of after one interval, on a thread of its own so
             ' that OnStart returns while it runs. This call's handler is what enables Timer1.
-            Threading.Tasks.Task.Run(Sub() Timer1_Elapsed_1(Nothing, Nothing))
+            Threading.Tasks.Task.Run(Sub() Timer1_Elapsed(Nothing, Nothing))
         Catch ex As Exception
             Debug_Trace("XXX FAILS - Service fails to start.  " & ex.Message)
         End Try
@@ -266,7 +266,7 @@ Public Class ADServerNET
     ''' <summary>
     ''' When called from OnStart, sender and e are Nothing.
     ''' </summary>
-    Private Sub Timer1_Elapsed_1(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
+    Private Sub Timer1_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
         ' Timer1 is off while the database test and AutoDownload run, so Elapsed cannot start a
         ' second, overlapping cycle. Re-enabling it afterwards restarts the countdown, so the
         ' interval is measured from the end of a cycle. It is re-enabled even if AutoDownload
@@ -287,7 +287,7 @@ Public Class ADServerNET
     End Sub
     Private Sub AutoDownload()
         Dim sSQL As String
-        Dim myLong As Long
+        Dim lngRowId As Long
         Dim myCommand As SqlCommand
         Dim sFilePrefix As String = ""
         Dim sProcedureCode As String = ""
@@ -306,7 +306,7 @@ Public Class ADServerNET
                 If Not (reader Is Nothing) Then
                     If reader.HasRows = True Then
                         reader.Read()
-                        myLong = CLng(reader("row_id"))
+                        lngRowId = CLng(reader("row_id"))
                         sFilePrefix = reader("file_prefix").ToString
                         sProcedureCode = reader("export_code").ToString
                         sClient = reader("Client").ToString
@@ -336,7 +336,7 @@ Public Class ADServerNET
             ExportProcedure(sFilePrefix, sProcedureCode, sClient, SelectCriteria1, SelectCriteria2, SelectCriteria3)
 
             sSQL = "interface_query_archive "
-            sSQL = sSQL & FormatField(CStr(myLong), "N")
+            sSQL = sSQL & FormatField(CStr(lngRowId), "N")
             sSQL = sSQL & ", " & FormatField(sUserID, "C")
             Try
                 myCommand = New SqlClient.SqlCommand(sSQL, connection)
@@ -559,7 +559,7 @@ Public Class ADServerNET
         sMyWarehouse = DefaultWarehouse()
 
         Dim ExportMode As String
-        Dim RegistryKeyValueName As String
+        Dim register_application_path As String
         Dim sFolder, sFileName, sPathFileName As String
 
         ' The name is prefix, dash, yyyyMMddHH, then the next EXPORT_INTERFACE sequence value and
@@ -573,8 +573,8 @@ Public Class ADServerNET
         ' Without FTP_EXPORT, the folder is the registry "Data" path plus \EXPORT. It is created
         ' when missing.
         If Trim(sFolder) = "" Then
-            RegistryKeyValueName = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions\" & WMSRegistryKey & "\Application Paths"
-            Dim Application_Paths_Data_DataBackup As String = My.Computer.Registry.GetValue(RegistryKeyValueName, "Data", Nothing)
+            register_application_path = "HKEY_LOCAL_MACHINE\SOFTWARE\CysaZo Solutions\" & WMSRegistryKey & "\Application Paths"
+            Dim Application_Paths_Data_DataBackup As String = My.Computer.Registry.GetValue(register_application_path, "Data", Nothing)
             sFolder = Application_Paths_Data_DataBackup & "\EXPORT"
         End If
 
@@ -947,9 +947,9 @@ Read_Configuration_9:
             sSeparator = ","
         End If
 
-        Dim FileStream As IO.StreamWriter
+        Dim FileWriter As IO.StreamWriter
         Try
-            FileStream = My.Computer.FileSystem.OpenTextFileWriter(fileName, True, System.Text.Encoding.UTF8)
+            FileWriter = My.Computer.FileSystem.OpenTextFileWriter(fileName, True, System.Text.Encoding.UTF8)
         Catch ex As Exception
             Debug_Trace("XXX EXCEPTION occurs in Export_Common :" & ex.Message)
             Return -1 * Err.Number
@@ -975,7 +975,7 @@ Read_Configuration_9:
                                 End If
                         End Select
                     Next lngX
-                    FileStream.WriteLine(UCase(strOut))
+                    FileWriter.WriteLine(UCase(strOut))
                 End If
             End If
 
@@ -1006,7 +1006,7 @@ Read_Configuration_9:
                     Dim s As String = RS.Item(lngX).ToString
                     strOut = s
                 End If
-                FileStream.WriteLine(strOut)
+                FileWriter.WriteLine(strOut)
             End While
 
             ' just make sure sql data has been moved to memory and generated for the file dump in next write
@@ -1015,7 +1015,7 @@ Read_Configuration_9:
             ' Because of the pause above, each exported request holds the cycle for at least 60
             ' seconds.
         Finally
-            FileStream.Close()
+            FileWriter.Close()
         End Try
         Return lngCountOfRecordsExported
     End Function
@@ -1045,7 +1045,7 @@ Read_Configuration_9:
         Dim gEmail_Sender_EmailAddress As String = Read_Configuration("EMAIL_SENDER_EMAILADDRESS")
         ' EMAIL_SENDER_EMAILADDRESS must hold a valid address. MailAddress throws on empty or
         ' malformed text, and this line is outside the Try around Send.
-        Dim gSMTP_LOGIN As MailAddress = New MailAddress(gEmail_Sender_EmailAddress, gEmail_Sender_Name)
+        Dim gEmail_Sender As MailAddress = New MailAddress(gEmail_Sender_EmailAddress, gEmail_Sender_Name)
 
         ' get SMTP server, sender name and 
         Dim mailMsg As New MailMessage()
@@ -1053,7 +1053,7 @@ Read_Configuration_9:
             .Body = Email_Body & vbCr & vbCr & _
                   "Send by " & IIf(gEmail_Sender_Name = "", sUserID, gEmail_Sender_Name)
             .Subject = Email_Title
-            .From = gSMTP_LOGIN
+            .From = gEmail_Sender
             Dim separator1 As Char() = {";"}
 
             If Email_Attach <> "" Then
@@ -1072,11 +1072,11 @@ Read_Configuration_9:
 
 
             If Trim(Email_Address) <> "" Then
-                Dim EMAIL_ADD_ARRARY As String()
+                Dim EMAIL_ADD_ARRAY As String()
 
-                EMAIL_ADD_ARRARY = Trim(Email_Address).Split(separator1, StringSplitOptions.RemoveEmptyEntries)
+                EMAIL_ADD_ARRAY = Trim(Email_Address).Split(separator1, StringSplitOptions.RemoveEmptyEntries)
                 Dim EmailAddress As String
-                For Each EmailAddress In EMAIL_ADD_ARRARY
+                For Each EmailAddress In EMAIL_ADD_ARRAY
                     .To.Add(New MailAddress(EmailAddress))
                 Next
             End If
