@@ -200,7 +200,7 @@ Public Class ADServerNET
             ' A value of 0 or below becomes 1200000 seconds, which is 1,200,000,000 ms after the
             ' multiply. Values above 2147483 overflow Integer in the multiply and also land in the
             ' Catch. Example: 60 becomes 60000 ms.
-            If Val(sec) <= 0 Then
+            If sec <= 0 Then
                 sec = 1200000
             End If
             Debug_Trace("200 Finish read sys_config interval value. AD INTERVAL in second = " & sec)
@@ -372,7 +372,7 @@ Public Class ADServerNET
         End If
 
         ' should we really substitute "'" with "^"????
-        sFieldFormatted = Replace(InTextStr.ToString, SGLQ, "^")
+        sFieldFormatted = Replace(InTextStr, SGLQ, "^")
         ' Get rid of the blank.    
         If (Trim(sFieldFormatted)) = "" Then
             Return sNullField
@@ -391,7 +391,7 @@ Public Class ADServerNET
                 ' "1234.5". Non-numeric text gives null.
                 Case "N"
                     ' decimal
-                    sNullField = InTextStr.ToString
+                    sNullField = InTextStr
                     If IsNumeric(sNullField) Then
                         If gDecimalSymbol <> "." Then
                             sNullField = Replace(sNullField, gDigitGrouping, "")
@@ -427,7 +427,6 @@ Public Class ADServerNET
 
         Dim strBlank As String = ""
         Dim strComma As String = ","
-        Dim strTempStr As String
         Dim lngX As Long
 
         TextStr = Trim(TextStr)
@@ -439,8 +438,7 @@ Public Class ADServerNET
             End If
         Next lngX
 
-        strTempStr = strBlank
-        Remove_Commas = strTempStr
+        Remove_Commas = strBlank
 
     End Function
 
@@ -449,13 +447,8 @@ Public Class ADServerNET
     ''' becomes "it''s".
     ''' </summary>
     Public Function Replace_Quotes(ByVal TextStr As String) As String
-        ' GET RID OF single quote IN TextStr and REPLACE WITH ^
-        ' -- RETURNED NEW STRING without quotes      
-        ' -- make sure TextStr is one element 
-
         Dim lngX As Long
         Dim strBlank As String
-        Dim strTempStr As String
 
         strBlank = ""
         TextStr = Trim(TextStr)
@@ -467,8 +460,7 @@ Public Class ADServerNET
             strBlank = strBlank & Mid(TextStr, lngX, 1)
         Next lngX
 
-        strTempStr = strBlank
-        Replace_Quotes = strTempStr
+        Replace_Quotes = strBlank
 
     End Function
     ''' <summary>
@@ -493,8 +485,7 @@ Public Class ADServerNET
             sqlcmd.Connection = connection
             sqlcmd.CommandType = CommandType.Text
             sqlcmd.CommandText = sSQL
-            ' 1200 seconds, which is 20 minutes.
-            sqlcmd.CommandTimeout = 1200
+            sqlcmd.CommandTimeout = SQLCmd_CommandTimeout
             If ReturnReader Then
                 reader = sqlcmd.ExecuteReader
                 Return reader
@@ -616,7 +607,7 @@ Public Class ADServerNET
         ' Called as "proc N'file', N'client', N'crit1'", with criteria 2 and 3 appended only when
         ' non-blank. The procedure therefore receives three to five arguments. The file name
         ' passed has no folder.
-        sSQL = "" & sSQL & " " & FormatField(sFileName, "C") & ", " & FormatField(Client, "C") & ", " & FormatField(SelectCriteria1, "C")
+        sSQL = sSQL & " " & FormatField(sFileName, "C") & ", " & FormatField(Client, "C") & ", " & FormatField(SelectCriteria1, "C")
         If Trim(SelectCriteria2) <> "" Then
             sSQL = sSQL & ", " & FormatField(SelectCriteria2, "C")
         End If
@@ -963,12 +954,12 @@ Read_Configuration_9:
                         strFieldName = RS.GetName(lngX)
                         Select Case FileExt
                             Case "TXT"
-                                strOut = strOut & strFieldName.ToString
+                                strOut = strOut & strFieldName
                             Case "TAB"
                                 'FILE EXPORT  and the add the tabulator after each object
-                                strOut = strOut & strFieldName.ToString & vbTab
+                                strOut = strOut & strFieldName & vbTab
                             Case Else
-                                strOut = strOut & Adjust_Double_Quote(strFieldName.ToString)
+                                strOut = strOut & Adjust_Double_Quote(strFieldName)
                                 'FILE EXPORT AND THEN ADD THE SEPARATOR AFTER EACH object 
                                 If lngX < cols Then 'append separator except last object
                                     strOut = strOut & sSeparator
@@ -1003,8 +994,7 @@ Read_Configuration_9:
                 Else
                     ' With one column lngX is still 0, so the single value is written raw whatever the
                     ' extension.
-                    Dim s As String = RS.Item(lngX).ToString
-                    strOut = s
+                    strOut = RS.Item(lngX).ToString
                 End If
                 FileWriter.WriteLine(strOut)
             End While
@@ -1110,9 +1100,7 @@ Read_Configuration_9:
     ''' Example: 12"PIPE becomes "12''PIPE".
     ''' </summary>
     Public Function Adjust_Double_Quote(ByVal InputText As String) As String
-        Dim strRet As String
-        strRet = DBLQ & Replace(InputText, DBLQ, "''") & DBLQ
-        Return strRet
+        Return DBLQ & Replace(InputText, DBLQ, "''") & DBLQ
 
     End Function
 
